@@ -25,19 +25,6 @@ Imports System.Xml.Serialization
 Partial Public Class MainWindow
     Inherits Window
 
-    ''' <summary>
-    ''' CreateSubKey opens the key or creates it if missing, so a read can leave an empty key
-    ''' behind. Any failure, such as denied access, returns "" instead of throwing.
-    ''' </summary>
-    Public Function GetRegValue(ByVal HKey As Microsoft.Win32.RegistryKey, ByVal SubKey As String, ByVal ValueName As String) As String
-        Try
-            Dim RegKey As Microsoft.Win32.RegistryKey = HKey.CreateSubKey(SubKey)
-            Return CStr(RegKey.GetValue(ValueName))
-        Catch ex As Exception
-            Return ""
-        End Try
-    End Function
-
 #Region "Methods"
 
     ''' <summary>
