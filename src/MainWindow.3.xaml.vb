@@ -512,9 +512,9 @@ Partial Public Class MainWindow
     'Zoom
 #Region "Zoom"
     Private Sub lvWatermarks_KeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles lvWatermarks.KeyDown
-        If e.Key = Key.Delete Then
+        If e.Key = Input.Key.Delete Then
             RemoveSelectedWatermark()
-        ElseIf e.Key = Key.Enter Then
+        ElseIf e.Key = Input.Key.Enter Then
             EditWatermark()
         End If
     End Sub

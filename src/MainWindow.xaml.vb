@@ -5,7 +5,6 @@ Imports System.Windows.Threading
 Imports Ionic.Zip
 Imports System.Windows.Media.Effects
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class MainWindow
     Inherits Window
 
@@ -38,99 +37,6 @@ Partial Public Class MainWindow
     Private originalHeight As Double
     Private LabelHeight As Double = 0
     Private LabelWidth As Double = 0
-
-    Friend WithEvents RootGrid As System.Windows.Controls.Grid
-    Friend WithEvents Menu1 As System.Windows.Controls.Menu
-    Friend WithEvents MenuItem1 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem3 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem9 As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuStartWatermarking As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem2 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem5 As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddTextWaterMark2 As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddImageWaterMark2 As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddShape As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddQRCode As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddBorder2 As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddSaveWateMarks As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem6 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem4 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem8 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem7 As System.Windows.Controls.MenuItem
-    Friend WithEvents mniOptions As System.Windows.Controls.MenuItem
-    Friend WithEvents mniExplorerContext As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAutoRotateImages As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuImportSettings As System.Windows.Controls.MenuItem
-    Friend WithEvents mniLanguage As System.Windows.Controls.MenuItem
-    Friend WithEvents mniHelp As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem13 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem12 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem11 As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuTips As System.Windows.Controls.MenuItem
-    Friend WithEvents mniRegister As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuCheckLatestVersion As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem10 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItemFB As System.Windows.Controls.MenuItem
-    Friend WithEvents Image3 As System.Windows.Controls.Image
-    Friend WithEvents MenuItemWT As System.Windows.Controls.MenuItem
-    Friend WithEvents Grid1 As System.Windows.Controls.Grid
-    Friend WithEvents lstImages As System.Windows.Controls.ListBox
-    Friend WithEvents Button1 As System.Windows.Controls.Button
-    Friend WithEvents lblAddImages As System.Windows.Controls.Label
-    Friend WithEvents btnAddFolder As System.Windows.Controls.Button
-    Friend WithEvents lblAddFolder As System.Windows.Controls.Label
-    Friend WithEvents btnDeleteWaterMark As System.Windows.Controls.Button
-    Friend WithEvents Image2 As System.Windows.Controls.Image
-    Friend WithEvents mnuRemoveImage As System.Windows.Controls.ContextMenu
-    Friend WithEvents mniRemoveSelectedImage As System.Windows.Controls.MenuItem
-    Friend WithEvents mniRemoveAllImages As System.Windows.Controls.MenuItem
-    Friend WithEvents lvWatermarks As System.Windows.Controls.ListView
-    Friend WithEvents btnAddWatermark As System.Windows.Controls.Button
-    Friend WithEvents mnuAddWatermark As System.Windows.Controls.ContextMenu
-    Friend WithEvents mniAddTextWatermark As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddImageWatermark As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddShape2 As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddQRCode2 As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddBorder As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddSavedWatermark As System.Windows.Controls.MenuItem
-    Friend WithEvents lblAddWatermark As System.Windows.Controls.Label
-    Friend WithEvents btnMoveUp As System.Windows.Controls.Button
-    Friend WithEvents Image1 As System.Windows.Controls.Image
-    Friend WithEvents btnMoveDown As System.Windows.Controls.Button
-    Friend WithEvents btnDelete As System.Windows.Controls.Button
-    Friend WithEvents mnuRemoveWatermark As System.Windows.Controls.ContextMenu
-    Friend WithEvents mniRemoveSelectedWaterMark As System.Windows.Controls.MenuItem
-    Friend WithEvents mniRemoveAllWatermarks As System.Windows.Controls.MenuItem
-    Friend WithEvents btnSaveWatermark As System.Windows.Controls.Button
-    Friend WithEvents Button3 As System.Windows.Controls.Button
-    Friend WithEvents lblStart As System.Windows.Controls.Label
-    Friend WithEvents btnFullSize As System.Windows.Controls.Button
-    Friend WithEvents lblActualSize As System.Windows.Controls.Label
-    Friend WithEvents btnFitScreen As System.Windows.Controls.Button
-    Friend WithEvents lblFitScreen As System.Windows.Controls.Label
-    Friend WithEvents btnZoomIn As System.Windows.Controls.Button
-    Friend WithEvents lblZoomIn As System.Windows.Controls.Label
-    Friend WithEvents btnZoomOut As System.Windows.Controls.Button
-    Friend WithEvents lblZoomOut As System.Windows.Controls.Label
-    Friend WithEvents btnFullScreen As System.Windows.Controls.Button
-    Friend WithEvents lblFullScreen As System.Windows.Controls.Label
-    Friend WithEvents Image4 As System.Windows.Controls.Image
-    Friend WithEvents Image6 As System.Windows.Controls.Image
-    Friend WithEvents Image7 As System.Windows.Controls.Image
-    Friend WithEvents Image5 As System.Windows.Controls.Image
-    Friend WithEvents lblVersionStatus As System.Windows.Controls.Label
-    Friend WithEvents ScrollViewer1 As System.Windows.Controls.ScrollViewer
-    Friend WithEvents Viewbox1 As System.Windows.Controls.Viewbox
-    Friend WithEvents CanvasOuter As System.Windows.Controls.Grid
-    Friend WithEvents CanvasBorder As System.Windows.Controls.Border
-    Friend WithEvents CanvasPreview As System.Windows.Controls.Grid
-    Friend WithEvents ImageBorder As System.Windows.Controls.Border
-    Friend WithEvents imgPreview As System.Windows.Controls.Image
-    Friend WithEvents mniActualSize As System.Windows.Controls.MenuItem
-    Friend WithEvents mniFitScreen As System.Windows.Controls.MenuItem
-    Friend WithEvents mniZoomIn As System.Windows.Controls.MenuItem
-    Friend WithEvents mniZoomout As System.Windows.Controls.MenuItem
-    Friend WithEvents mniFullScreen As System.Windows.Controls.MenuItem
 
     Public Sub New()
         InitializeComponent()

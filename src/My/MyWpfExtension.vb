@@ -19,13 +19,11 @@ Namespace My
         ''' Returns information about the current application.
         ''' </summary>
         <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")> _
-        Friend ReadOnly Property Application() As Application
+        Friend ReadOnly Property Application() As WpfApp
             Get
-                ' Application here is the project's own class, since the WPF base type is written
-                ' with Global. The cast gives Nothing when Application.Current is Nothing. It
-                ' throws InvalidCastException if the running application is some other Application
-                ' type.
-                Return CType(Global.System.Windows.Application.Current, Application)
+                ' WpfApp is the project's own application class (Startup.vb). The cast gives
+                ' Nothing when Application.Current is Nothing.
+                Return CType(Global.System.Windows.Application.Current, WpfApp)
             End Get
         End Property
 
@@ -71,9 +69,8 @@ Namespace My
         End Property
         ''' <summary>
         ''' Every window property below has one shape: the getter goes through Create__Instance__
-        ''' and the setter through Dispose__Instance__, the two methods named in this attribute.
+        ''' and the setter through Dispose__Instance__.
         ''' </summary>
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
         Friend NotInheritable Class MyWindows
 
