@@ -652,7 +652,7 @@ Partial Public Class MainWindow
                 lstValidTypes.Add("PNG")
                 lstValidTypes.Add("BMP")
                 lstValidTypes.Add("GIF")
-                lstValidTypes.Add("GIF")
+                lstValidTypes.Add("TIF")
                 lstValidTypes.Add("TIFF")
                 ' The check uses the extension only, case-insensitive, and never the file
                 ' contents. A name with no extension makes Remove throw, and the logged exception

@@ -125,7 +125,7 @@ Partial Public Class MainWindow
                 CanvasBorder.HorizontalAlignment = Windows.HorizontalAlignment.Right
                 CanvasBorder.VerticalAlignment = Windows.VerticalAlignment.Bottom
                 CanvasOuter.Height = imgPreview.Height + (glow.BlurRadius + glow.ShadowDepth) / 2 + Effect.TopBorderThickness + Effect.BottomBorderThickness
-                CanvasOuter.Width = imgPreview.Width + (glow.BlurRadius + Effect.ShadowSpread) / 2 + Effect.LeftBorderThickness + Effect.RightBorderThickness
+                CanvasOuter.Width = imgPreview.Width + (glow.BlurRadius + glow.ShadowDepth) / 2 + Effect.LeftBorderThickness + Effect.RightBorderThickness
             Case 180
                 CanvasBorder.HorizontalAlignment = Windows.HorizontalAlignment.Right
                 CanvasBorder.VerticalAlignment = Windows.VerticalAlignment.Center
