@@ -96,43 +96,41 @@ Public Module General
     ''' </summary>
     Public Function GetEXIFValue(ByVal TagId As Integer, ByVal ImagePath As String) As String
         Try
-            Using fs As New FileStream(ImagePath, FileMode.Open, FileAccess.Read, FileShare.Read)
-                Using img As Drawing.Image = Drawing.Image.FromStream(fs, False, False)
-                    If Array.IndexOf(img.PropertyIdList, TagId) = -1 Then Return ""
-                    Dim Prop As Drawing.Imaging.PropertyItem = img.GetPropertyItem(TagId)
-                    Dim Values As New List(Of String)
-                    Select Case Prop.Type
-                        Case 2 ' ASCII
-                            Return Text.Encoding.ASCII.GetString(Prop.Value).TrimEnd(Chr(0)).Trim
-                        Case 3 ' Unsigned short
-                            For i As Integer = 0 To Prop.Value.Length - 2 Step 2
-                                Values.Add(BitConverter.ToUInt16(Prop.Value, i).ToString)
-                            Next
-                        Case 4 ' Unsigned long
-                            For i As Integer = 0 To Prop.Value.Length - 4 Step 4
-                                Values.Add(BitConverter.ToUInt32(Prop.Value, i).ToString)
-                            Next
-                        Case 9 ' Signed long
-                            For i As Integer = 0 To Prop.Value.Length - 4 Step 4
-                                Values.Add(BitConverter.ToInt32(Prop.Value, i).ToString)
-                            Next
-                        Case 5 ' Unsigned rational
-                            For i As Integer = 0 To Prop.Value.Length - 8 Step 8
-                                Values.Add(New UFraction(BitConverter.ToUInt32(Prop.Value, i), BitConverter.ToUInt32(Prop.Value, i + 4)).ToString)
-                            Next
-                        Case 10 ' Signed rational
-                            For i As Integer = 0 To Prop.Value.Length - 8 Step 8
-                                Dim Numer As Integer = BitConverter.ToInt32(Prop.Value, i)
-                                Dim Fraction As New UFraction(CUInt(Math.Abs(Numer)), CUInt(Math.Abs(BitConverter.ToInt32(Prop.Value, i + 4))))
-                                Values.Add(If(Numer < 0, "-", "") & Fraction.ToString)
-                            Next
-                        Case Else
-                            For Each b As Byte In Prop.Value
-                                Values.Add(b.ToString)
-                            Next
-                    End Select
-                    Return String.Join(" ", Values)
-                End Using
+            Using img As Drawing.Image = Drawing.Image.FromFile(ImagePath)
+                If Array.IndexOf(img.PropertyIdList, TagId) = -1 Then Return ""
+                Dim Prop As Drawing.Imaging.PropertyItem = img.GetPropertyItem(TagId)
+                Dim Values As New List(Of String)
+                Select Case Prop.Type
+                    Case 2 ' ASCII
+                        Return Text.Encoding.ASCII.GetString(Prop.Value).TrimEnd(Chr(0)).Trim
+                    Case 3 ' Unsigned short
+                        For i As Integer = 0 To Prop.Value.Length - 2 Step 2
+                            Values.Add(BitConverter.ToUInt16(Prop.Value, i).ToString)
+                        Next
+                    Case 4 ' Unsigned long
+                        For i As Integer = 0 To Prop.Value.Length - 4 Step 4
+                            Values.Add(BitConverter.ToUInt32(Prop.Value, i).ToString)
+                        Next
+                    Case 9 ' Signed long
+                        For i As Integer = 0 To Prop.Value.Length - 4 Step 4
+                            Values.Add(BitConverter.ToInt32(Prop.Value, i).ToString)
+                        Next
+                    Case 5 ' Unsigned rational
+                        For i As Integer = 0 To Prop.Value.Length - 8 Step 8
+                            Values.Add(New UFraction(BitConverter.ToUInt32(Prop.Value, i), BitConverter.ToUInt32(Prop.Value, i + 4)).ToString)
+                        Next
+                    Case 10 ' Signed rational
+                        For i As Integer = 0 To Prop.Value.Length - 8 Step 8
+                            Dim Numer As Integer = BitConverter.ToInt32(Prop.Value, i)
+                            Dim Fraction As New UFraction(CUInt(Math.Abs(Numer)), CUInt(Math.Abs(BitConverter.ToInt32(Prop.Value, i + 4))))
+                            Values.Add(If(Numer < 0, "-", "") & Fraction.ToString)
+                        Next
+                    Case Else
+                        For Each b As Byte In Prop.Value
+                            Values.Add(b.ToString)
+                        Next
+                End Select
+                Return String.Join(" ", Values)
             End Using
         Catch ex As Exception
             Return ""
