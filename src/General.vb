@@ -30,12 +30,13 @@ Public Module General
     End Function
 
     ''' <summary>
-    ''' Reads "id=text" lines into the table; the text may hold "=" itself.
+    ''' Reads "id=text" lines into the table; the text may hold "=" itself, and keeps a trailing
+    ''' space that a value joined onto it needs.
     ''' </summary>
     Private Sub ReadPairs(ByVal FileName As String, ByVal Add As Action(Of String, String))
         For Each Line As String In File.ReadAllLines(LanguageFile(FileName), Text.Encoding.UTF8)
             Dim i As Integer = Line.IndexOf("="c)
-            If i > 0 Then Add(Line.Substring(0, i).Trim, Line.Substring(i + 1).Trim)
+            If i > 0 Then Add(Line.Substring(0, i).Trim, Line.Substring(i + 1).TrimStart)
         Next
     End Sub
 
