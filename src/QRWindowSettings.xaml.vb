@@ -45,7 +45,6 @@ Class QRWindowSettings
     End Property
     ' ######################################################################
     Private Sub LoadWatermark()
-        Dim TpSizeRatio As Double
         ' ##################################################################
 
         ' Position
@@ -111,17 +110,10 @@ Class QRWindowSettings
 
         ' Width / Text
         If _QRMark.ResizeFormat = ResizeType.Precentage Then
-            ' Thumbnail shows the right image so the ratio should be calculated based on thumbnails size
-            ' To convert the percentage value to px value when in thumbnail mode
-            ' When Zoom is not 1 there is a mismatch between the thumbnail ratio and the main image ratio
-            TpSizeRatio = Main.FullImage.ActualWidth / MainWindow.Instance.CurrentImage.ActualWidth
-
-            ' ResizeWidth is a fraction scaled by the width ratio. For example, 0.25 with
-            ' FullImage 400 wide and CurrentImage 800 wide gives a ratio of 0.5 and shows 12.5. A
-            ' zero CurrentImage width gives Infinity or NaN here.
-            txtWidth.Text = _QRMark.ResizeWidth * (100.0 * TpSizeRatio)
+            ' ResizeWidth is the fraction of the preview that MakeQRWatermark applies: 0.25 shows 25.
+            txtWidth.Text = _QRMark.ResizeWidth * 100.0
         Else
-            ' In px mode Width is shown as stored, with no ratio applied.
+            ' In px mode Width is shown as stored.
             txtWidth.Text = _QRMark.Width
         End If
         txtWatermark.Text = _QRMark.Text

@@ -338,7 +338,7 @@ Public Class WatermarkSettingsWindow
 
         cmbFont.Items.Clear()
 
-        Using collection As New Drawing.Text.InstalledFontCollection
+        Using collection As New System.Drawing.Text.InstalledFontCollection
             For Each fontfamily As System.Drawing.FontFamily In collection.Families
                 cmbFont.Items.Add(fontfamily.Name)
             Next
@@ -1319,7 +1319,7 @@ Public Class WatermarkSettingsWindow
         ' The dialog opens on the current swatch colour. As with the other colour pickers, the
         ' alpha of the chosen colour is dropped.
         Dim x As Color = CType(recTransparentColor.Fill, SolidColorBrush).Color
-        dlg.Color = Drawing.Color.FromArgb(x.A, x.R, x.G, x.B)
+        dlg.Color = System.Drawing.Color.FromArgb(x.A, x.R, x.G, x.B)
         If dlg.ShowDialog = Forms.DialogResult.OK Then
             recTransparentColor.Fill = New SolidColorBrush(Color.FromRgb(dlg.Color.R, dlg.Color.G, dlg.Color.B))
             _WMark.TransparentColor = Color.FromRgb(dlg.Color.R, dlg.Color.G, dlg.Color.B)
