@@ -501,7 +501,7 @@ Public Class WatermarkSettingsWindow
     ''' <summary>
     ''' Not available in the free edition. Item 0, Auto number, has no Tag and builds its macro
     ''' through the AutoNumber dialog. Every other item carries its macro token in Tag, for example
-    ''' &lt;&lt;FullPath&gt;&gt; or, for the EXIF entries added later, &lt;&lt;EXIF:key&gt;&gt;.
+    ''' &lt;&lt;FULLPATH&gt;&gt; or, for the EXIF entries added later, &lt;&lt;EXIF:key&gt;&gt;.
     ''' </summary>
     Private Sub InsertMacro()
 
