@@ -6,12 +6,11 @@ Imports System.Windows
 ''' </summary>
 Public Class NewVersion
 
+    ''' <summary>
+    ''' Later is the Cancel button: it closes the dialog by itself.
+    ''' </summary>
     Private Sub btnDownload_Click(sender As Object, e As RoutedEventArgs) Handles btnDownload.Click
         Process.Start("http://www.vendor.example/Downloads.aspx")
-        Me.Close()
-    End Sub
-
-    Private Sub btnLater_Click(sender As Object, e As RoutedEventArgs) Handles btnLater.Click
         Me.Close()
     End Sub
 End Class
