@@ -115,7 +115,7 @@ Partial Public Class MainWindow
                 Dim newWidth As Integer
                 Dim folder As String = ""
                 Dim Extension As String
-                If OutputFormat.OutputFormat = "Same as source image" Then
+                If OutputFormat.OutputFormat = "Same" Then
                     Extension = IO.Path.GetExtension(FileName)
                 Else
                     Extension = "." & OutputFormat.OutputFormat
@@ -224,7 +224,7 @@ Partial Public Class MainWindow
 
 
                     ' The extension comes from the chosen output format, or from the source file
-                    ' when the format is "Same as source image".
+                    ' when the format is "Same" (Same as source).
                     SmallFile = folder & "\" & t & Extension
 
                     Dim iconUri As Uri

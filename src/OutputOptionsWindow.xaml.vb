@@ -267,7 +267,7 @@ Public Class OutputOptionsWindow
             lblJpegQuality.Visibility = Windows.Visibility.Hidden
             nudJpegQuality.Visibility = Windows.Visibility.Hidden
         End If
-        If Mode <> "Free" Then
+        If Mode = "Free" Then
             chkRename.IsChecked = False
             chkResize.IsChecked = False
         End If
