@@ -297,11 +297,6 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub mniAddShape_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniAddShape.Click, mniAddShape2.Click
-        ' A shape counts toward the Free mode limit like the other watermarks.
-        If Not CheckToAddWatermark() Then
-            ProFeatureLimitation(Phrases("196"))
-            Exit Sub
-        End If
         Dim w As New Watermark(WatermarkType.Shape)
         ' The shared shape dialog receives a new shape watermark each time it opens.
         ShapeSettings.Instance.WShape = w
