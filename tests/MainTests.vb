@@ -78,4 +78,12 @@ Public Class MainTests
         Assert.Contains("first logged", Added)
         Assert.Contains("second logged", Added)
     End Sub
+
+    <Fact>
+    Public Sub IsEmailTakesOnlyAnAddressWithADomain()
+        Assert.True(Main.IsEmail("someone@example.com"))
+        Assert.False(Main.IsEmail("someone@example"))
+        Assert.False(Main.IsEmail("someone.example.com"))
+        Assert.False(Main.IsEmail(""))
+    End Sub
 End Class
