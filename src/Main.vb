@@ -138,14 +138,15 @@ Public Module Main
     End Function
 
     ''' <summary>
-    ''' Moves the .ucs files that earlier versions kept in the program's Settings folder into the
-    ''' user's settings folder. A file of the same name already there is left as it is.
+    ''' Makes sure the user's settings folder exists, and moves into it the .ucs files that earlier
+    ''' versions kept in the program's Settings folder. A file of the same name already there is
+    ''' left as it is.
     ''' </summary>
     Public Sub MoveSettings()
         Try
             Dim OldDir As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Settings")
+            Directory.CreateDirectory(SettingsFolder)
             If Directory.Exists(OldDir) Then
-                Directory.CreateDirectory(SettingsFolder)
                 For Each SettingsFile In Directory.GetFiles(OldDir, "*.ucs")
                     Dim Target As String = Path.Combine(SettingsFolder, Path.GetFileName(SettingsFile))
                     If Not File.Exists(Target) Then File.Move(SettingsFile, Target)

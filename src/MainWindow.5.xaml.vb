@@ -189,6 +189,8 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Sub LoadSetting(ByVal Setting As String)
 
+        ' Saving later offers to write back into the one set that was loaded.
+        If Not LoadedSettings.Contains(Setting) Then LoadedSettings.Add(Setting)
         If SaveLastWatermark Then
             SaveLastWatermark = False
         End If
