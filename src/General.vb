@@ -112,10 +112,6 @@ Public Module General
                         For i As Integer = 0 To Prop.Value.Length - 4 Step 4
                             Values.Add(BitConverter.ToUInt32(Prop.Value, i).ToString)
                         Next
-                    Case 9 ' Signed long
-                        For i As Integer = 0 To Prop.Value.Length - 4 Step 4
-                            Values.Add(BitConverter.ToInt32(Prop.Value, i).ToString)
-                        Next
                     Case 5 ' Unsigned rational
                         For i As Integer = 0 To Prop.Value.Length - 8 Step 8
                             Values.Add(New UFraction(BitConverter.ToUInt32(Prop.Value, i), BitConverter.ToUInt32(Prop.Value, i + 4)).ToString)
